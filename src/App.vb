@@ -1,29 +1,18 @@
 Namespace DB
 Public Class counters
-    Public Id As String
-    Public seq As Integer
+    Public Id As String, seq As Integer
 End Class
-
 Public Class Usuario
-    Public Id, Nivel As Integer
-    Public Nome, Email, Senha, DHC As String
-    Public Status As Boolean
+    Public Id, Nivel As Integer, Nome, Email, Senha, DHC As String, Status As Boolean
 End Class
-
 Public Class Modulo
-    Public Id, ValorNivel As Integer
-    Public Modulo, URL As String
-    Public Status As Boolean
+    Public Id, ValorNivel As Integer, Modulo, URL As String, Status As Boolean
 End Class
-
 Public Class Parceiro
-    Public Id As Integer
-    Public Nome, URL As String
+    Public Id As Integer, Nome, URL As String
 End Class
-
 Public Class Blog
-    Public Id As Integer
-    Public Titulo, Texto, DHC As String
+    Public Id As Integer, Titulo, Texto, DHC As String
 End Class
 End Namespace
 
@@ -36,8 +25,7 @@ End Module
 
 Module MongoF
     Function AutoIncremento(ByVal nome As String) As Integer
-        Dim counters = MongoCTX.ConexaoMongoDB().GetCollection(Of DB.counters)("counters")
-        Return counters.FindAndModify(Builders.Query.EQ("_id", nome), Builders.SortBy.Null, Builders.Update.Inc("seq", 1), True).ModifiedDocument("seq")
+        Return MongoCTX.ConexaoMongoDB().GetCollection(Of DB.counters)("counters").FindAndModify(Builders.Query.EQ("_id", nome), Nothing, Builders.Update.Inc("seq", 1), True).ModifiedDocument("seq")
     End Function
 End Module
 
@@ -51,7 +39,7 @@ End Module
 
 <ServiceContract>
 Public Class svcADM
-    <OperationContract, WebInvoke>
+    <OperationContract>
     Function Login(ByVal usuario As DB.Usuario) As List(Of DB.Modulo)
         Dim userTest = MongoCTX.ConexaoMongoDB().GetCollection(Of DB.Usuario)("tbUsuarios").FindOne(Builders.Query.EQ("Email", usuario.Email))
         If userTest Is Nothing OrElse Not userTest.Status OrElse userTest.Senha <> DefaultModule.CRIPTO.Cifrar(usuario.Senha) Then Return Nothing
@@ -61,7 +49,7 @@ End Class
 
 <ServiceContract>
 Public Class svcADMUsuarios
-    <OperationContract, WebInvoke>
+    <OperationContract>
     Function Salvar(ByVal usuario As DB.Usuario) As DB.Usuario
         If usuario.Id = 0 Then usuario.Id = MongoF.AutoIncremento("IDUsuario") : usuario.DHC = DataHora.Now.ToString("o")
         usuario.Senha = DefaultModule.CRIPTO.Cifrar(usuario.Senha)
@@ -72,7 +60,7 @@ End Class
 
 <ServiceContract>
 Public Class svcADMParceiros
-    <OperationContract, WebInvoke>
+    <OperationContract>
     Function Salvar(ByVal parceiro As DB.Parceiro) As DB.Parceiro
         If parceiro.Id = 0 Then parceiro.Id = MongoF.AutoIncremento("IDParceiro")
         MongoCTX.ConexaoMongoDB().GetCollection(Of DB.Parceiro)("tbParceiros").Save(parceiro)
@@ -82,7 +70,7 @@ End Class
 
 <ServiceContract>
 Public Class svcADMBlog
-    <OperationContract, WebInvoke>
+    <OperationContract>
     Function Salvar(ByVal blog As DB.Blog) As DB.Blog
         If blog.Id = 0 Then blog.Id = MongoF.AutoIncremento("IDBlog") : blog.DHC = DataHora.Now.ToString("o")
         MongoCTX.ConexaoMongoDB().GetCollection(Of DB.Blog)("tbBlog").Save(blog)
@@ -112,7 +100,7 @@ End Class
 
 <ServiceContract>
 Public Class svcContato
-    <OperationContract, WebInvoke>
+    <OperationContract>
     Function Enviar(ByVal contato As Contato) As Boolean
         Call New Net.Mail.SmtpClient().Send(contato.Email, ConfigurationManager.AppSettings("Contato"), "Contato de " & contato.Nome, contato.Mensagem)
         Return True

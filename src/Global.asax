@@ -1,1 +1,1 @@
-<%@ Application Inherits="ASP.global_asax" ClassName="Aplicacao" %>
+<%@ Application Inherits="ASP.global_asax" ClassName="App" %>

@@ -6,7 +6,7 @@ Public Class ServiceRoute
     Inherits Routing.Route
     Implements Routing.IRouteHandler
 
-    Private ReadOnly handler As IHttpHandler
+    ReadOnly handler As IHttpHandler
 
     Sub New(ByVal prefixo As String, ByVal fabrica As ServiceHostFactoryBase, ByVal tipo As Type)
         MyBase.New(prefixo & "/{*operacao}", Nothing)
@@ -24,7 +24,7 @@ Public Class ServiceRoute
         Inherits WebServiceHostFactory
 
         Overrides Function CreateServiceHost(ByVal tipo As String, ByVal enderecos As Uri()) As ServiceHostBase
-            Return CreateServiceHost(Compilation.BuildManager.GetType(tipo, True), enderecos)
+            Return CreateServiceHost(Type.GetType(tipo, True), enderecos)
         End Function
     End Class
 End Class

@@ -1,9 +1,9 @@
-' Stand-in for a MongoDB server (argument: its port): keeps the collections in memory and answers what mongocsharpdriver 1.9.2 sends here.
+' Stand-in for a MongoDB server (argument: port), in memory, answering what mongocsharpdriver 1.9.2 sends.
 Imports System.IO
 Imports MongoDB.Bson
 
 Module Mongo
-    ReadOnly colecoes As New Dictionary(Of String, List(Of BsonDocument))
+    ReadOnly colecoes As New Concurrent.ConcurrentDictionary(Of String, List(Of BsonDocument))
 
     Sub Main(ByVal args As String())
         Dim escuta As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, args(0))
@@ -15,26 +15,20 @@ Module Mongo
     End Sub
 
     Function Buscar(ByVal nome As String, ByVal query As BsonDocument) As List(Of BsonDocument)
-        If Not colecoes.ContainsKey(nome) Then colecoes(nome) = New List(Of BsonDocument)
-        Return colecoes(nome).FindAll(Function(d) query.All(Function(e) d.GetValue(e.Name, BsonNull.Value).Equals(e.Value)))
+        Return colecoes.GetOrAdd(nome, New List(Of BsonDocument)).FindAll(Function(d) query.All(Function(e) d.GetValue(e.Name, BsonNull.Value).Equals(e.Value)))
     End Function
 
     Function Comando(ByVal nome As String, ByVal query As BsonDocument) As BsonDocument
-        Select Case query.GetElement(0).Name.ToLower()
-            Case "getlasterror"
-                Return New BsonDocument From {{"ok", 1}}
-            Case "findandmodify"
-                Dim achado = Buscar(nome.Replace("$cmd", query(0).AsString), query("query").AsBsonDocument).First()
-                For Each inc In query("update")("$inc").AsBsonDocument
-                    achado(inc.Name) = achado(inc.Name).AsInt32 + inc.Value.AsInt32
-                Next
-                Return New BsonDocument From {{"value", achado}, {"ok", 1}}
-        End Select
-        Return New BsonDocument From {{"ismaster", True}, {"version", "2.4.0"}, {"versionArray", New BsonArray From {2, 4, 0, 0}}, {"bits", 64}, {"gitVersion", ""}, {"sysInfo", ""}, {"ok", 1}}
+        If Not query.Contains("findAndModify") Then Return New BsonDocument From {{"ismaster", True}, {"version", "2.4.0"}, {"versionArray", New BsonArray From {2, 4, 0, 0}}, {"bits", 64}, {"gitVersion", ""}, {"sysInfo", ""}, {"ok", 1}}
+        Dim achado = Buscar(nome.Replace("$cmd", query(0).AsString), query("query").AsBsonDocument).First()
+        For Each inc In query("update")("$inc").AsBsonDocument
+            achado(inc.Name) = achado(inc.Name).AsInt32 + inc.Value.AsInt32
+        Next
+        Return New BsonDocument From {{"value", achado}, {"ok", 1}}
     End Function
 
     Sub Atender(ByVal rede As Stream)
-        Dim leitor As New BinaryReader(rede), escritor As New BinaryWriter(rede)
+        Dim leitor As New BinaryReader(rede)
         Do
             Dim b = leitor.ReadBytes(leitor.ReadInt32() - 4), op = BitConverter.ToInt32(b, 8), fim = Array.IndexOf(b, CByte(0), 16)
             Dim nome = Text.Encoding.UTF8.GetString(b, 16, fim - 16), m As New MemoryStream(b) With {.Position = fim + If(op = 2002, 1, If(op = 2001, 5, 9))}
@@ -49,11 +43,9 @@ Module Mongo
                 If op = 2001 AndAlso Not achados.Any() Then colecao.Add(docs(1))
                 If op <> 2004 Then Continue Do
                 If nome.EndsWith(".$cmd") Then achados = New List(Of BsonDocument) From {Comando(nome, docs(0))}
-                Dim corpo = achados.SelectMany(Function(d) d.ToBson()).ToArray()
-                For Each valor In {36 + corpo.Length, 0, BitConverter.ToInt32(b, 0), 1, 0, 0, 0, 0, achados.Count}
-                    escritor.Write(valor)
-                Next
-                escritor.Write(corpo)
+                Dim corpo = {0, 0, BitConverter.ToInt32(b, 0), 1, 0, 0, 0, 0, achados.Count}.SelectMany(Function(v) BitConverter.GetBytes(v)).Concat(achados.SelectMany(Function(d) d.ToBson())).ToArray()
+                BitConverter.GetBytes(corpo.Length).CopyTo(corpo, 0)
+                rede.Write(corpo, 0, corpo.Length)
             End SyncLock
         Loop
     End Sub
