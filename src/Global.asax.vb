@@ -47,9 +47,9 @@ Public Class global_asax
         Else
             Dim senhaAdm = "SENHA_ADMIN_PLACEHOLDER"
             If senhaAdm Is Nothing Then senhaAdm = "SENHA_ADMIN_PLACEHOLDER"
-            If Not userTest.Status OrElse (Not senhaAdm Is Nothing AndAlso senhaAdm <> userTest.Senha) Then
+            If Not userTest.Status OrElse (Not senhaAdm Is Nothing AndAlso DefaultModule.CRIPTO.Cifrar(senhaAdm) <> userTest.Senha) Then
                 userTest.Senha = DefaultModule.CRIPTO.Cifrar(senhaAdm)
-                userTest.Nivel = 131671
+                userTest.Nivel = 511
                 userTest.Status = True
                 users.Save(userTest)
             End If
@@ -119,9 +119,8 @@ Public Class global_asax
 
     Private Sub UpdateCookie(ByVal cookie_name As String, ByVal cookie_value As String)
         Dim current_cookie As System.Web.HttpCookie = System.Web.HttpContext.Current.Request.Cookies.[Get](cookie_name)
-        If current_cookie Is Nothing Then
-            current_cookie = New System.Web.HttpCookie(cookie_name)
-        End If
+        If current_cookie IsNot Nothing Then Return
+        current_cookie = New System.Web.HttpCookie(cookie_name)
         current_cookie.Value = cookie_value
         System.Web.HttpContext.Current.Request.Cookies.[Set](current_cookie)
     End Sub

@@ -44,7 +44,7 @@ Module Tests
         End Try
         Shell("pkill -f fastcgi-mono-server4.exe", , True)
         Threading.Thread.Sleep(2000)
-        Verificar(Modulos(admin, senha) = 3)
+        Verificar(Modulos(admin, senha) = 4)
         Console.WriteLine($"{passaram} passed, {falharam} failed")
         Environment.ExitCode = falharam
     End Sub
