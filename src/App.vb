@@ -51,7 +51,7 @@ End Class
 Public Class svcADMUsuarios
     <OperationContract>
     Function Salvar(ByVal usuario As DB.Usuario) As DB.Usuario
-        If usuario.Id = 0 Then usuario.Id = MongoF.AutoIncremento("IDUsuario") : usuario.DHC = DataHora.Now.ToString("o")
+        If usuario.Id = 0 Then usuario.Id = MongoF.AutoIncremento("IDUsuario") : usuario.DHC = DateTime.Now.ToString("o")
         usuario.Senha = DefaultModule.CRIPTO.Cifrar(usuario.Senha)
         MongoCTX.ConexaoMongoDB().GetCollection(Of DB.Usuario)("tbUsuarios").Save(usuario)
         Return usuario
@@ -72,7 +72,7 @@ End Class
 Public Class svcADMBlog
     <OperationContract>
     Function Salvar(ByVal blog As DB.Blog) As DB.Blog
-        If blog.Id = 0 Then blog.Id = MongoF.AutoIncremento("IDBlog") : blog.DHC = DataHora.Now.ToString("o")
+        If blog.Id = 0 Then blog.Id = MongoF.AutoIncremento("IDBlog") : blog.DHC = DateTime.Now.ToString("o")
         MongoCTX.ConexaoMongoDB().GetCollection(Of DB.Blog)("tbBlog").Save(blog)
         Return blog
     End Function

@@ -42,7 +42,7 @@ Public Class global_asax
         Dim queryUser = Builders.Query.EQ("Email", "admin@empresa.example")
         Dim userTest = users.FindOne(queryUser)
         If userTest Is Nothing Then
-            userTest = New DB.Usuario With {.Id = MongoF.AutoIncremento("IDUsuario"), .Nome = "Administrador", .Email = "admin@empresa.example", .Senha = DefaultModule.CRIPTO.Cifrar("SENHA_ADMIN_PLACEHOLDER"), .Status = True, .DHC = DataHora.Now.ToString("o"), .Nivel = 511}
+            userTest = New DB.Usuario With {.Id = MongoF.AutoIncremento("IDUsuario"), .Nome = "Administrador", .Email = "admin@empresa.example", .Senha = DefaultModule.CRIPTO.Cifrar("SENHA_ADMIN_PLACEHOLDER"), .Status = True, .DHC = DateTime.Now.ToString("o"), .Nivel = 511}
             users.Insert(userTest)
         Else
             Dim senhaAdm = "SENHA_ADMIN_PLACEHOLDER"
