@@ -30,9 +30,7 @@ Public Class global_asax
             Dim query = Builders.Query.EQ("_id", inc)
             Dim aincTest = countersMongoDB.FindOne(query)
             If aincTest Is Nothing Then
-                Dim auto_inc As New DB.counters With {.Id = inc, .seq = 0}
-                aincTest = auto_inc
-                countersMongoDB.Insert(aincTest)
+                countersMongoDB.Insert(New DB.counters With {.Id = inc, .seq = 0})
             End If
         Next
         countersMongoDB = Nothing
